@@ -1,0 +1,3 @@
+Public Class FPSHelper
+
+    End Class
