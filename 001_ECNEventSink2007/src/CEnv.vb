@@ -5,11 +5,11 @@ Imports Interop.Exoledb
 Imports System.Runtime.InteropServices
 Imports Interop.Scrrun
 ''' <summary>
-''' Holds the tool's settings as public fields and checks the settings database. Nothing in this
-''' class assigns m_strDBasePath, so callers set it before GetValues or GetValuesEx, which copy it
-''' into a fresh CConfig. GetValuesEx loads the full set. GetValues loads only the logging subset.
-''' lPrint writes the current field values to goDebug. IsDatabaseOK re-runs the file system check on
-''' every read.
+''' Holds the tool's settings as public fields and checks the settings database. Init sets
+''' m_strDBasePath from the registry, or the application folder, before GetValues or GetValuesEx
+''' copy it into a fresh CConfig. GetValuesEx loads the full set. GetValues loads only the logging
+''' subset. lPrint writes the current field values to goDebug. IsDatabaseOK re-runs the file system
+''' check on every read.
 ''' </summary>
 Public Class CEnv
     ''' <summary>
@@ -233,6 +233,39 @@ Public Class CEnv
     Public Sub New()
         MyBase.New()
         Class_Initialize_Renamed()
+    End Sub
+    ''' <summary>
+    ''' Finds the database path (the registry value DBase, else dBase.mdb in the application folder)
+    ''' and builds the connection string. Only when the database is there are the help paths, the
+    ''' ECN flag and the logging settings read; any error ends Init without reaching the caller.
+    ''' </summary>
+    Public Sub Init()
+        On Error GoTo ErrorHandler
+        Dim strPath As String, strKeyValue As String = ""
+        goDebug.lPrint("CEnv - Init", 20)
+        strPath = AddBs(My.Application.Info.DirectoryPath) & cmstrDBaseName
+
+        GetKeyValue(HKEY_LOCAL_MACHINE, "SOFTWARE\Wow6432Node\ELNEVIO\ExchangeCompress\1.0", "DBase", strKeyValue, strPath)
+        If Len(Trim(strKeyValue)) > 0 Then strPath = strKeyValue
+        m_strDBasePath = strPath
+        goDebug.lPrint("CEnv - m_strDBasePath - " & m_strDBasePath, 20)
+
+        m_strConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & strPath & ";Persist Security Info=False"
+        If IsDatabaseOK(True) = False Then
+            Err.Raise(vbObjectError + 513, , "Database Not Found")
+        End If
+
+        m_strHelpFilePath = My.Application.Info.DirectoryPath & csHTMLPath
+        m_strHelpWhatsThisPath = m_strHelpFilePath & csHTMLSubPath
+
+        GetKeyValue(HKEY_LOCAL_MACHINE, "SOFTWARE\Wow6432Node\ELNEVIO\ExchangeCompress\1.0", "ECNEnable", strKeyValue, False)
+        m_bECNEnabled = CBool(strKeyValue)
+
+        GetValues()
+
+        Exit Sub
+ErrorHandler:
+        On Error GoTo 0
     End Sub
     ''' <summary>
     ''' Each GetValue call leaves its result in oConfig.ConfigValue, and the next line reads it. A
