@@ -20,7 +20,8 @@ Public Class SinkTests
 
     <Fact>
     Sub TracesAnErrorInsideInsteadOfThrowingIt()
-        Dim strFolder As String = NewDatabase("EventSinkLog = 1" & vbCrLf & "LOGPATH = " & Path.GetTempPath())
+        Dim strFolder As String = NewDatabase(Nothing)
+        File.WriteAllText(Path.Combine(strFolder, "ExchangeCompress.ini"), "EventSinkLog = 1" & vbCrLf & "LOGPATH = " & strFolder)
         ' A file where the transaction folder belongs, so the folder cannot be made.
         File.WriteAllText(Path.Combine(strFolder, "ECNTransactions"), "")
 

@@ -16,18 +16,20 @@ Module Fixture
 
     ''' <summary>
     ''' Starts prilaVik.exe in strFolder, whose Mailbox.csv answers the commands, with the registry
-    ''' value DBase naming strFolder\dBase.mdb and the variable temp unset. Mono splits the
+    ''' value DBase naming strFolder\dBase.mdb. The variable temp names strFolder when bTemp is
+    ''' set, and the program then starts in another folder; else temp is unset. Mono splits the
     ''' arguments as a shell does, so a backslash stands between single quotes.
     ''' </summary>
-    Function StartHelper(ByVal strFolder As String, ByVal strArguments As String) As Process
+    Function StartHelper(ByVal strFolder As String, ByVal strArguments As String, Optional ByVal bTemp As Boolean = False) As Process
         Dim strKey As String = Path.Combine(strFolder, "registry", "LocalMachine", "software", "wow6432node", "elnevio", "exchangecompress", "1.0")
         Directory.CreateDirectory(strKey)
         File.WriteAllText(Path.Combine(strKey, "values.xml"), "<values><value name=""DBase"" type=""string"">" & strFolder & "\dBase.mdb</value></values>")
 
         Dim oStart As New ProcessStartInfo("mono", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "prilaVik.exe") & " " & strArguments)
-        oStart.WorkingDirectory = strFolder
+        oStart.WorkingDirectory = If(bTemp, Path.GetTempPath(), strFolder)
         oStart.UseShellExecute = False
         oStart.EnvironmentVariables.Remove("temp")
+        If bTemp Then oStart.EnvironmentVariables("temp") = strFolder
         oStart.EnvironmentVariables("MONO_IOMAP") = "all"
         oStart.EnvironmentVariables("MONO_REGISTRY_PATH") = Path.Combine(strFolder, "registry")
         oStart.EnvironmentVariables("PS_SNAPIN_DATA") = strFolder

@@ -37,11 +37,11 @@ Public Class ProgramTests
     End Sub
 
     <Fact>
-    Sub AnswersThroughTheFilesNamedOnTheCommandLine()
+    Sub AnswersThroughTheFilesNamedOnTheCommandLineInTheTempFolder()
         Dim strFolder As String = NewFolder()
         Dim strCommandFile As String = Path.Combine(strFolder, "my commands.txt")
         Dim strResultFile As String = Path.Combine(strFolder, "r.txt")
-        Dim oHelper As Process = StartHelper(strFolder, "/cmd ""my commands.txt"" /RSLT r.txt")
+        Dim oHelper As Process = StartHelper(strFolder, "/cmd ""my commands.txt"" /RSLT r.txt", bTemp:=True)
 
         Assert.Equal("[OK]3", AskByFile(strCommandFile, strResultFile, "[EXECMD] Get-Mailbox"))
         Assert.Equal("[OK]End of File", AskByFile(strCommandFile, strResultFile, "[EOF]"))

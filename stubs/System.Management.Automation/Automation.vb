@@ -67,7 +67,7 @@ Namespace System.Management.Automation
             Dim strFile As String = IO.Path.Combine(If(String.IsNullOrEmpty(strFolder), ".", strFolder), Mid(strName, 5) & ".csv")
 
             If Not (m_oRunspace.m_oConfiguration.m_bAdminSnapIn AndAlso strName.StartsWith("Get-", StringComparison.OrdinalIgnoreCase) _
-                    AndAlso strName.Length > 4 AndAlso IO.File.Exists(strFile)) Then
+                    AndAlso IO.File.Exists(strFile)) Then
                 Throw New Exception("The term '" & strName & "' is not recognized as the name of a cmdlet, function, script file, or operable program. Check the spelling of the name, or if a path was included, verify that the path is correct and try again.")
             End If
 
@@ -80,9 +80,6 @@ Namespace System.Management.Automation
                     Dim iColumn As Integer = Array.FindIndex(aColumns, Function(c) String.Equals(c, strParameter, StringComparison.OrdinalIgnoreCase))
                     If Not aWords(iWord).StartsWith("-") OrElse iColumn < 0 Then
                         Throw New Exception("A parameter cannot be found that matches parameter name '" & strParameter & "'.")
-                    End If
-                    If iWord + 1 >= aWords.Count Then
-                        Throw New Exception("Missing an argument for parameter '" & strParameter & "'. Specify a parameter of type 'System.String' and try again.")
                     End If
                     aFilter(iColumn) = aWords(iWord + 1)
                 Next
