@@ -11,26 +11,20 @@ Public Enum IOMode
 End Enum
 
 Public Enum Tristate
-    TristateTrue = -1
     TristateFalse = 0
-    TristateUseDefault = -2
 End Enum
 
 Public Enum SpecialFolderConst
-    WindowsFolder = 0
-    SystemFolder = 1
     TemporaryFolder = 2
 End Enum
 
 Public Class FileSystemObject
 
+    ''' <summary>Opens the file as text with no byte-order mark; writing creates it.</summary>
     Public Function OpenTextFile(ByVal FileName As String, Optional ByVal IOMode As IOMode = IOMode.ForReading, Optional ByVal Create As Boolean = False, Optional ByVal Format As Tristate = Tristate.TristateFalse) As TextStream
-        Dim oEncoding As Encoding = If(Format = Tristate.TristateTrue, Encoding.Unicode, New UTF8Encoding(False))
+        Dim oEncoding As New UTF8Encoding(False)
         If IOMode = IOMode.ForReading Then
             Return New TextStream(New StreamReader(FileName, oEncoding))
-        End If
-        If Not Create AndAlso Not IO.File.Exists(FileName) Then
-            Throw New FileNotFoundException("File not found", FileName)
         End If
         Return New TextStream(New StreamWriter(FileName, IOMode = IOMode.ForAppending, oEncoding))
     End Function
@@ -66,14 +60,7 @@ Public Class FileSystemObject
     End Function
 
     Public Function GetSpecialFolder(ByVal SpecialFolder As SpecialFolderConst) As Folder
-        Select Case SpecialFolder
-            Case SpecialFolderConst.TemporaryFolder
-                Return New Folder(IO.Path.GetTempPath().TrimEnd(IO.Path.DirectorySeparatorChar))
-            Case SpecialFolderConst.SystemFolder
-                Return New Folder(Environment.SystemDirectory)
-            Case Else
-                Return New Folder(Environment.GetFolderPath(Environment.SpecialFolder.Windows))
-        End Select
+        Return New Folder(IO.Path.GetTempPath().TrimEnd(IO.Path.DirectorySeparatorChar))
     End Function
 
 End Class
