@@ -115,10 +115,10 @@ CConfigGetValueError:
         goDebug.lPrint("CConfig - GetConfigValueINI", 20)
 
         strConfiguration = strDefault
-        ' Matches the first occurrence of the code followed by exactly " = ", e.g. text "LogLevel
-        ' = 40" + CR gives start 12, CR at 14, length 2, value "40".
+        ' Matches the first line that starts with the code followed by exactly " = ", e.g. text
+        ' "LogLevel = 40" + CR gives start 12, CR at 14, length 2, value "40".
         strSearch = strCodeIn & " = "
-        iConfigStart = InStr(m_strIniValues, strSearch)
+        iConfigStart = InStr(vbLf & m_strIniValues, vbLf & strSearch)
         If iConfigStart <> 0 Then
             iConfigStart = iConfigStart + Len(strSearch)
             iConfigLast = InStr(iConfigStart, m_strIniValues, vbCr)
@@ -147,6 +147,8 @@ CConfigGetValueError:
 
     Public Sub OpenINI()
         Dim strINIPathName As String
+        Dim lngError As Integer
+        Dim strError As String
         goDebug.lPrint("CConfig - OpenINI", 20)
 
         strINIPathName = m_strDBasePath
@@ -154,11 +156,14 @@ CConfigGetValueError:
         strINIPathName = GetFilePath(strINIPathName) & "ExchangeCompress.ini"
         On Error Resume Next
         m_oINI = New StreamReader(strINIPathName)
+        ' Kept before On Error GoTo 0, which clears Err.
+        lngError = Err.Number
+        strError = Err.Description
 
         On Error GoTo 0
-        If Err.Number Then
-            goDebug.lPrint("CConfig - OpenINI Error = " & Str(Err.Number) & " " & Err.Description, 20)
-            Err.Raise(Err.Number, , Err.Description)
+        If lngError Then
+            goDebug.lPrint("CConfig - OpenINI Error = " & Str(lngError) & " " & strError, 20)
+            Err.Raise(lngError, , strError)
         End If
     End Sub
 

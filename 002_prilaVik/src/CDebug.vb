@@ -29,8 +29,8 @@ Public Class CDebug
     Public WriteOnly Property strLogFile() As String
         Set(ByVal Value As String)
             m_strLogFile = Value
-            ' Builds the same path as strLogPath, from the current folder and title only.
-            m_strLogFilePath = AddBs(m_strLogPath) & m_strAppTitle & "_Trace.log"
+            ' The file of that name in the current folder.
+            m_strLogFilePath = AddBs(m_strLogPath) & m_strLogFile
         End Set
     End Property
 

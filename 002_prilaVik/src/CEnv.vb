@@ -170,8 +170,8 @@ Public Class CEnv
 
     ''' <summary>
     ''' Sets default process flags, then resolves the database location. The default is DBase file
-    ''' name appended to the executable folder. A non-blank registry DBase value replaces it as
-    ''' given, so it should be a full file path.
+    ''' name appended to the executable folder. A non-blank registry DBase value replaces it; one
+    ''' that names only a folder gets the file name that the database check looks for there.
     ''' </summary>
     Public Sub Init()
         On Error GoTo ErrorHandler
@@ -191,6 +191,7 @@ Public Class CEnv
         ' Object parameter and copied back after the call.
         Call Me.GetKeyValue("HKEY_LOCAL_MACHINE\", "SOFTWARE\Wow6432Node\ELNEVIO\ExchangeCompress\1.0", "DBase", strKeyValue, strPath)
         If Len(Trim(strKeyValue)) > 0 Then strPath = strKeyValue
+        If InStr(LCase$(strPath), ".mdb") = 0 Then strPath = Me.AddBs(strPath) & "DBase.mdb"
 
         m_strDBasePath = strPath
 
@@ -483,6 +484,8 @@ ErrorHandler:
         bReadOnly = False
         goDebug.lPrint("CEnv - MMapiExt.GetKeyValue", 20)
         Call Me.GetKeyValue(&H80000002, "SOFTWARE\Wow6432Node\ELNEVIO\ExchangeCompress\1.0", "DBase", strDBPath, strCreateFolder)
+        ' A blank value counts as none, as in Init.
+        If Len(Trim(strDBPath)) = 0 Then strDBPath = strCreateFolder
 
         strDBPathLCase = LCase$(strDBPath)
         ' The ".mdb" test is made on a lower-cased copy, so "C:\Data\Store.MDB" counts as a file

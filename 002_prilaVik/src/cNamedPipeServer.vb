@@ -72,6 +72,10 @@ Public Class CNamedPipeServer
 
             m_iRequestCount = Len(m_strBuffer)
 
+            If m_iRequestCount > ciBufferSize Then
+                m_iRequestCount = ciBufferSize
+            End If
+
             For lCount = 0 To m_iRequestCount - 1
                 m_chrBuffer(lCount) = Asc(Mid$(m_strBuffer, lCount + 1, 1))
             Next

@@ -20,6 +20,7 @@ End Sub
 Sub GetPSObject(ByVal iObject As Long)
 
     goDebug.lPrint("CPSCommand - GetPSObject - iObject = " & Str$(iObject), 20)
+    m_iError = 0
 
     On Error GoTo ErrorProcess
 
@@ -37,6 +38,7 @@ End Sub
 Function strPSObjectValue(ByVal strValue As String) As String
 
     goDebug.lPrint("CPSCommand - strPSObjectValue = " & strValue, 20)
+    m_iError = 0
 
     On Error GoTo ErrorProcess
 
@@ -73,7 +75,12 @@ Sub ExecPSCommand(ByVal strCommand As String)
     ' Creating a new RunspaceInvoke object that is used to invoke the PowerShell commands.
     objRIC = New System.Management.Automation.RunspaceInvoke(objRunSpace)
     ' The Collection is used to retrieve the return value of the cmdlet/PowerShell script.
+    ' Cleared first, so a failed command leaves no results of the one before.
+    m_colCommandResults = Nothing
+    m_objCommandResult = Nothing
     m_colCommandResults = objRIC.Invoke(strCommand)
+    ' The runspace serves this one command.
+    objRunSpace.Dispose()
 
     If m_colCommandResults IsNot Nothing Then
         m_iResultCount = m_colCommandResults.Count()

@@ -34,7 +34,7 @@ Public Class CTxtFileServer
 
     Sub Read()
 
-        Dim oTextStream As Scripting.TextStream
+        Dim oTextStream As Scripting.TextStream = Nothing
         Dim iCount As Integer
         Dim oFileSystemObject As Scripting.FileSystemObject
 
@@ -70,6 +70,9 @@ Public Class CTxtFileServer
             Exit Sub
         End If
 
+        ' Emptied first, so a failed read leaves no earlier answer to be taken as the command.
+        InitBuffer()
+
         Try
 
             oTextStream = oFileSystemObject.OpenTextFile(m_strPathIn, Scripting.IOMode.ForReading, False, Scripting.Tristate.TristateFalse)
@@ -82,6 +85,8 @@ Public Class CTxtFileServer
 
         Catch ex As Exception
             goDebug.lPrint("CTxtFileServer - Read Error = " & ex.Message, 20)
+            ' Closed here too, so that Write can delete the command file.
+            If oTextStream IsNot Nothing Then oTextStream.Close()
         End Try
 
         oFileSystemObject = Nothing

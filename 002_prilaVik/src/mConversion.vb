@@ -13,7 +13,7 @@ Module MConversion
 
     Function BitShiftRight(ByVal dwValue As Integer, ByVal dwBitsRight As Integer) As Integer
 
-        BitShiftRight = CInt(dwValue / (2 ^ (dwBitsRight)))
+        BitShiftRight = CInt(dwValue \ (2 ^ (dwBitsRight)))
 
     End Function
 

@@ -30,6 +30,12 @@ Public Class CommandTests
         Assert.Equal("[OK]GotRow", Ask("[GETROW] 1"))
         Assert.Equal("[OK]Bob", Ask("[GETVAL] Name"))
         Assert.StartsWith("[ERROR]", Ask("[GETVAL] NoSuch"))
+        Assert.Equal("[OK]DB2", Ask("[GETVAL] Database"))
+
+        ' A failed command leaves nothing of the one before to read.
+        Ask("[EXECMD] Get-Nothing")
+        Assert.StartsWith("[ERROR]", Ask("[GETVAL] Name"))
+        Assert.StartsWith("[ERROR]", Ask("[GETROW] 0"))
 
         Ask("[EXECMD] Get-Mailbox")
         Assert.StartsWith("[ERROR]", Ask("[GETROW] 5"))
@@ -59,6 +65,15 @@ Public Class CommandTests
 
         g_objPS = New CPSCommand
         Assert.StartsWith("[ERROR]", Ask("[GETVAL] Name"))
+    End Sub
+
+End Class
+
+Public Class ConversionTests
+
+    <Fact>
+    Sub BitShiftRightDropsTheBitsShiftedOut()
+        Assert.Equal(3, BitShiftRight(7, 1))
     End Sub
 
 End Class

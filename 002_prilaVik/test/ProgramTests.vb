@@ -81,6 +81,11 @@ Public Class ProgramTests
         Assert.Equal("[OK]3", AskByPipe(strFolder, "[EXECMD] Get-Mailbox"))
         Assert.Equal("[OK]GotRow", AskByPipe(strFolder, "[GETROW] 2"))
         Assert.Equal("[OK]Cy", AskByPipe(strFolder, "[GETVAL] Name"))
+        ' An answer longer than the pipe's buffer is cut to it.
+        Dim strName As String = "Get-" & New String("x"c, 4000)
+        Dim strAnswer As String = AskByPipe(strFolder, "[EXECMD] " & strName)
+        Assert.StartsWith("[ERROR]The term '" & strName & "' is not", strAnswer)
+        Assert.Equal(4096, strAnswer.Length)
         Assert.Equal("[OK]End of File", AskByPipe(strFolder, "[EOF]"))
         AssertEnds(oHelper)
     End Sub

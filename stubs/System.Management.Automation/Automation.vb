@@ -142,6 +142,8 @@ Namespace System.Management.Automation.Runspaces
     End Class
 
     Public Class Runspace
+        Implements IDisposable
+
         Friend ReadOnly m_oConfiguration As RunspaceConfiguration
 
         Friend Sub New(ByVal oConfiguration As RunspaceConfiguration)
@@ -149,6 +151,10 @@ Namespace System.Management.Automation.Runspaces
         End Sub
 
         Public Sub Open()
+        End Sub
+
+        ''' <summary>Nothing is held open here to release.</summary>
+        Public Sub Dispose() Implements IDisposable.Dispose
         End Sub
     End Class
 
