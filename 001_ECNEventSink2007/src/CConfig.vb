@@ -133,10 +133,10 @@ Public Class CConfig
     End Sub
 
     ''' <summary>
-    ''' Finds the first occurrence of "code = " with exactly one space on each side, matched
-    ''' case-sensitively, and takes the text up to the next carriage return. For example, with
-    ''' "LogLevel = 5" followed by CR LF and the code "LogLevel", Pos becomes 1 + 11 = 12, CR is at
-    ''' 13, Len2 = 1, and the result is "5".
+    ''' Finds the first line that starts with "code = ", with exactly one space on each side,
+    ''' matched case-sensitively, and takes the text up to the next carriage return. For example,
+    ''' with "LogLevel = 5" followed by CR LF and the code "LogLevel", Pos becomes 1 + 11 = 12, CR
+    ''' is at 13, Len2 = 1, and the result is "5".
     ''' </summary>
     Private Function GetConfigValueINI(ByRef strCodeIn As String, ByRef strDefault As String) As String
 
@@ -150,7 +150,7 @@ Public Class CConfig
         strSearchText = strCodeIn & " = "
 
         ' Find Start
-        Pos = InStr(m_strIniValues, strSearchText)
+        Pos = InStr(vbLf & m_strIniValues, vbLf & strSearchText)
         If Pos Then
             Pos = Pos + Len(strSearchText)
             ' Stopping at CR leaves the LF of a CR LF pair out of the value; Trim then removes
@@ -192,18 +192,23 @@ Public Class CConfig
         goDebug.lPrint("CConfig - OpenINI", 20)
 
         Dim strPath As String
+        Dim lngError As Integer
+        Dim strError As String
         strPath = m_strDBasePath
         strPath = Me.GetFilePath(strPath) & "ExchangeCompress.ini"
 
         On Error Resume Next
 
         m_oINI = New StreamReader(strPath)
+        ' Kept before On Error GoTo 0, which clears Err.
+        lngError = Err.Number
+        strError = Err.Description
 
         On Error GoTo 0
 
-        If Err.Number <> 0 Then
-            goDebug.lPrint("CConfig - OpenINI Error = " & Str(Err.Number) & " " & Err.Description)
-            Err.Raise(Err.Number, , Err.Description)
+        If lngError <> 0 Then
+            goDebug.lPrint("CConfig - OpenINI Error = " & Str(lngError) & " " & strError)
+            Err.Raise(lngError, , strError)
         End If
 
     End Sub

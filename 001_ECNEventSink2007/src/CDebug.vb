@@ -34,7 +34,7 @@ Public Class CDebug
     Public WriteOnly Property strLogFile() As String
         Set(ByVal Value As String)
             m_strLogFile = Value
-            m_strLogFilePath = AddBs(m_strLogPath) & m_strAppTitle & "_Trace.log"
+            m_strLogFilePath = AddBs(m_strLogPath) & m_strLogFile
         End Set
     End Property
 
@@ -144,14 +144,18 @@ Public Class CDebug
     Public Sub lPrint(ByRef strMessage As String, Optional ByRef lLevelIn As Integer = 20)
 
         If m_lLogLevel >= lLevelIn Then
-            WriteLog(strMessage)
-            If m_bFirstTime Then
-                If m_lLastErr Then
-                    WriteLog("Error Opening Trace Log File: " & m_lLastErr)
-                    WriteLog("Temporary Directory Used Instead - Check Report Path Access")
+            ' One message at a time: the finalizer thread writes here too, and a file still open
+            ' for another message would move the trace to the temporary folder.
+            SyncLock Me
+                WriteLog(strMessage)
+                If m_bFirstTime Then
+                    If m_lLastErr Then
+                        WriteLog("Error Opening Trace Log File: " & m_lLastErr)
+                        WriteLog("Temporary Directory Used Instead - Check Report Path Access")
+                    End If
+                    m_bFirstTime = False
                 End If
-                m_bFirstTime = False
-            End If
+            End SyncLock
         End If
 
     End Sub

@@ -46,7 +46,7 @@ Public Class CECNEventSink2007
 
 
 
-        oEventRecord.Close()
+        If oEventRecord IsNot Nothing Then oEventRecord.Close()
 
     End Sub
 

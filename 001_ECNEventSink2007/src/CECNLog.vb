@@ -92,6 +92,8 @@ ErrorHandler:
     End Sub
     Public Sub OpenFile(Optional ByRef iMode As IOMode = IOMode.ForReading)
         Dim iCount As Long
+        Dim lngError As Integer
+        Dim strError As String
 
         goDebug.lPrint("CECNLog - OpenFile", 20)
         If (m_rsECNLogFile Is Nothing = False) Then
@@ -103,24 +105,31 @@ ErrorHandler:
 
         ' The name is rebuilt from the clock on every pass, down to ten-thousandths of a second,
         ' so a retry after a failed open may get a different name. The loop stops at the first
-        ' open that succeeds, with at most 1000 attempts.
+        ' open that succeeds, with at most 1000 attempts; the last attempt's error is raised.
         For iCount = 1 To 1000
-            m_strFileName = m_strFolderName & "\ECN_" & Trim(Format(Now(), "yyyyMMddhhmmss_ffff")) & ".log"
+            m_strFileName = m_strFolderName & "\ECN_" & Trim(Format(Now(), "yyyyMMddHHmmss_ffff")) & ".log"
             On Error Resume Next
-            ' The last argument lets the file be created when it does not exist. In append mode,
-            ' an existing file with the same name is opened and extended rather than replaced.
-            m_rsECNLogFile = m_oFso.OpenTextFile(m_strFileName, iMode, True)
+            ' The last argument lets the file be created when it does not exist. A name that is
+            ' already taken counts as a failed open, so that each record gets a file of its own.
+            If m_oFso.FileExists(m_strFileName) Then
+                Err.Raise(58, , "File already exists")
+            Else
+                m_rsECNLogFile = m_oFso.OpenTextFile(m_strFileName, iMode, True)
+            End If
             If (Err.Number = 0) Then
                 goDebug.lPrint("CECNLog - OpenFile Opened = " & m_strFileName, 20)
                 Exit For
             End If
+            ' Kept before On Error GoTo 0, which clears Err.
+            lngError = Err.Number
+            strError = Err.Description
             On Error GoTo 0
             Err.Clear()
         Next
 
-        If (Err.Number) Then
-            goDebug.lPrint("CECNLog - OpenFile Error = " & Str(Err.Number) & " " & Err.Description, 20)
-            Err.Raise(Err.Number, , Err.Description)
+        If (iCount > 1000) Then
+            goDebug.lPrint("CECNLog - OpenFile Error = " & Str(lngError) & " " & strError, 20)
+            Err.Raise(lngError, , strError)
         End If
     End Sub
     Public Sub CloseFile()

@@ -235,9 +235,10 @@ Public Class CEnv
         Class_Initialize_Renamed()
     End Sub
     ''' <summary>
-    ''' Finds the database path (the registry value DBase, else dBase.mdb in the application folder)
-    ''' and builds the connection string. Only when the database is there are the help paths, the
-    ''' ECN flag and the logging settings read; any error ends Init without reaching the caller.
+    ''' Finds the database path (the registry value DBase, else dBase.mdb in the application folder;
+    ''' dBase.mdb in the folder that DBase names, where it names no file) and builds the connection
+    ''' string. Only when the database is there are the help paths, the ECN flag and the logging
+    ''' settings read; any error ends Init without reaching the caller.
     ''' </summary>
     Public Sub Init()
         On Error GoTo ErrorHandler
@@ -247,6 +248,7 @@ Public Class CEnv
 
         GetKeyValue(HKEY_LOCAL_MACHINE, "SOFTWARE\Wow6432Node\ELNEVIO\ExchangeCompress\1.0", "DBase", strKeyValue, strPath)
         If Len(Trim(strKeyValue)) > 0 Then strPath = strKeyValue
+        If InStr(LCase(strPath), ".mdb") = 0 Then strPath = AddBs(strPath) & cmstrDBaseName
         m_strDBasePath = strPath
         goDebug.lPrint("CEnv - m_strDBasePath - " & m_strDBasePath, 20)
 
@@ -568,6 +570,8 @@ Errorhandler:
         goDebug.lPrint("CEnv - MMapiExt.GetKeyValue", 20)
         '//Path for dBase.mdb file from the Registry, or the application directory
         GetKeyValue(HKEY_LOCAL_MACHINE, "SOFTWARE\Wow6432Node\ELNEVIO\ExchangeCompress\1.0", "DBase", strFileName, strDir)
+        ' A blank value counts as none, as in Init.
+        If Len(Trim(strFileName)) = 0 Then strFileName = strDir
         ' The search for ".mdb" runs on a lowercase copy so that it ignores case. Both branches
         ' then go back to the original text.
         strComp = LCase(strFileName)

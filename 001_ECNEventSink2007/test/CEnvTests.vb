@@ -41,6 +41,15 @@ Public Class CEnvTests
     End Sub
 
     <Fact>
+    Sub TheDatabaseCheckTakesABlankDBaseAsNone()
+        NewDatabase(Nothing)
+        Microsoft.Win32.Registry.SetValue(DBaseKey, "DBase", "")
+
+        ' The program's folder holds no database.
+        Assert.False(New CEnv().IsDatabaseOK)
+    End Sub
+
+    <Fact>
     Sub GetKeyValueGivesTheDefaultForAMissingValue()
         Dim strFolder As String = NewDatabase(Nothing)
         Dim oEnv As New CEnv

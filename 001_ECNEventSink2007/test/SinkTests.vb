@@ -26,11 +26,26 @@ Public Class SinkTests
         File.WriteAllText(Path.Combine(strFolder, "ECNTransactions"), "")
 
         Call New CECNEventSink2007().OnSyncSave(New EventInfo, "http://mail/lost.eml", EVT_IS_DELIVERED Or EVT_SYNC_COMMITTED)
+        ' The log object stays, so the next item fails where its file is opened, with that error.
+        Call New CECNEventSink2007().OnSyncSave(New EventInfo, "http://mail/next.eml", EVT_IS_DELIVERED Or EVT_SYNC_COMMITTED)
 
         Dim strTrace As String = File.ReadAllText(goDebug.m_strLogFilePath)
         Assert.Contains(New String("*"c, 35) & "E R R O R " & New String("*"c, 35), strTrace)
         Assert.Contains("--->Event Name  :" & vbTab & "ProcessCommitSave", strTrace)
         Assert.Contains("--->URL of Source Item:" & vbTab & "http://mail/lost.eml", strTrace)
+        Assert.Contains("CECNLog - OpenFile Error = ", strTrace)
+        Assert.DoesNotContain("Object reference", strTrace)
+    End Sub
+
+    <Fact>
+    Sub TracesFromSeveralThreadsIntoTheOneFile()
+        Dim strFolder As String = NewDatabase(Nothing)
+        goDebug.strLogPath = strFolder
+        goDebug.m_lLogLevel = 99
+
+        Threading.Tasks.Parallel.For(0, 200, Sub(i) goDebug.lPrint("line " & i))
+
+        Assert.Equal(200, File.ReadAllLines(Path.Combine(strFolder, "ECNEventSink2007_Trace.log")).Count(Function(l) l.Contains(" line ")))
     End Sub
 
     <Fact>
