@@ -227,13 +227,11 @@ Public Class CConfig
 
         Dim DataTemp As String, ans As String
         Dim I As Object
-        Dim LenName As Object
 
         Position = 0
-        LenName = NameIn
-        LenString = Len(LenName)
+        LenString = Len(NameIn)
         For I = LenString To 1 Step -1
-            DataTemp = Mid(LenName, I, 1)
+            DataTemp = Mid(NameIn, I, 1)
             If DataTemp = "\" Then
                 Position = I
                 Exit For
@@ -243,7 +241,7 @@ Public Class CConfig
         If Position = 0 Then
             ans = NameIn
         Else
-            ans = Left(LenName, Position)
+            ans = Left(NameIn, Position)
         End If
 
         goDebug.lPrint("CConfig - GetFilePath = " & ans)

@@ -196,19 +196,17 @@ ErrorHandler:
         Dim sTemp As String
         Dim i As Short
         Dim iStart As Short
-        Dim strName As String
 
 
         goDebug.lPrint("CECNLog - GetFilePath", 20)
         iStart = 0
-        strName = NameIn
 
 
         ' Scans backwards for the last backslash. "C:\Data\ecn.mdb" yields "C:\Data\", with the
         ' trailing slash kept. Input without any backslash, including an empty string, is returned
         ' unchanged.
-        For i = Len(strName) To 1 Step -1
-            sTemp = Mid(strName, i, 1)
+        For i = Len(NameIn) To 1 Step -1
+            sTemp = Mid(NameIn, i, 1)
 
             If sTemp = "\" Then
                 iStart = i
@@ -220,7 +218,7 @@ ErrorHandler:
         If iStart = 0 Then
             GetFilePath = NameIn
         Else
-            GetFilePath = Left(strName, iStart)
+            GetFilePath = Left(NameIn, iStart)
         End If
 
 

@@ -174,13 +174,11 @@ CConfigGetValueError:
     Public Function GetFilePath(ByRef NameIn As String) As String
         Dim Start As Short, i As Object
         Dim ch As String
-        Dim pstrName As Object
         goDebug.lPrint("CConfig - GetFilePath: " & NameIn, 20)
 
         Start = 0
-        pstrName = NameIn
-        For i = CShort(Len(pstrName)) To 1 Step -1
-            ch = Mid(pstrName, i, 1)
+        For i = CShort(Len(NameIn)) To 1 Step -1
+            ch = Mid(NameIn, i, 1)
             If ch = "\" Then
                 Start = i
                 Exit For
@@ -189,7 +187,7 @@ CConfigGetValueError:
         If Start = 0 Then
             GetFilePath = NameIn
         Else
-            GetFilePath = Left(pstrName, Start)
+            GetFilePath = Left(NameIn, Start)
         End If
         goDebug.lPrint("CConfig - GetFilePath = " & GetFilePath, 20)
     End Function
