@@ -169,7 +169,7 @@ Public Class CConfig
 
 
         If Pos <> 0 And Len2 <> 0 Then
-            strAns = CStr(Mid(m_strIniValues, Pos, Len2))
+            strAns = Mid(m_strIniValues, Pos, Len2)
             strAns = Trim(strAns)
             If strAns = "" Then
                 strAns = strDefault

@@ -120,7 +120,7 @@ WriteLogError:
             ' Checked only once, after the first written message.
             If m_bFirstTime Then
                 If m_lLastErr <> 0 Then
-                    WriteLog("Error Opening Trace Log File: " & CStr(m_lLastErr))
+                    WriteLog("Error Opening Trace Log File: " & m_lLastErr)
                     WriteLog("Temporary Directory Used Instead - Check Report Path Access")
                 End If
                 m_bFirstTime = False
