@@ -43,7 +43,7 @@ Public Class CDebug
     ''' that WriteLog handles.
     ''' </summary>
     Private Function OpenFile() As Integer
-        m_oLogFile = m_oFso.OpenTextFile(m_strLogFilePath, Interop.scrrun.IOMode.ForAppending, True, 0)
+        m_oLogFile = m_oFso.OpenTextFile(m_strLogFilePath, Interop.scrrun.IOMode.ForAppending, True, Interop.scrrun.Tristate.TristateFalse)
     End Function
 
     Private Function CloseFile() As Integer

@@ -206,7 +206,7 @@ Public Class CEnv
         End If
 
         m_strHelpFilePath = My.Application.Info.DirectoryPath & csHTMLPath
-        m_strHelpWhatsThisPath = My.Application.Info.DirectoryPath & "\ExchangeCompress.chm::/whatthis.txt"
+        m_strHelpWhatsThisPath = m_strHelpFilePath & csHTMLSubPath
 
         ' The default here is False, so a missing ECNEnable value gives CBool(False) and leaves
         ' ECN disabled. A stored value that CBool cannot convert raises an error, which lands in
@@ -547,7 +547,7 @@ ErrorHandler:
             ' Bit 1 of the Scripting file attributes is the read-only flag. A read-only database
             ' fails the check, because the program needs to write to it. bReadOnly is set but not
             ' returned.
-            If (oFile.Attributes And 1) <> 0 Then
+            If (oFile.Attributes And Microsoft.VisualBasic.FileAttribute.ReadOnly) <> 0 Then
                 bReturn = False
                 bReadOnly = True
             End If
