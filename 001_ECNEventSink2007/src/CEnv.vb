@@ -540,7 +540,7 @@ Errorhandler:
     Private Function fncIsDatabaseOK(Optional ByRef bCreateDb As Boolean = False) As Boolean
 
         'Check to see if the dbase.mdb database exists
-        Dim bDBPathFound As Boolean
+        Dim bReadOnly As Boolean
         Dim iPos As Integer
         Dim iLastPos As Integer
 
@@ -564,7 +564,7 @@ Errorhandler:
         strDir = LCase(strDir)
 
         fncIsDatabaseOK = True
-        bDBPathFound = False
+        bReadOnly = False
 
 
         goDebug.lPrint("CEnv - MMapiExt.GetKeyValue", 20)
@@ -641,7 +641,7 @@ Errorhandler:
             ' A read-only file counts as unusable, because the settings must be writable.
             If (CInt(oFile.Attributes) And Microsoft.VisualBasic.FileAttribute.ReadOnly) <> 0 Then
                 fncIsDatabaseOK = False
-                bDBPathFound = True
+                bReadOnly = True
             End If
         End If
 

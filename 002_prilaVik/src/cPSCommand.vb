@@ -35,14 +35,14 @@ ErrorProcess:
 
 End Sub
 
-Function strPSObjectValue(ByVal strValue As String) As String
+Function strPSObjectValue(ByVal strPropertyName As String) As String
 
-    goDebug.lPrint("CPSCommand - strPSObjectValue = " & strValue, 20)
+    goDebug.lPrint("CPSCommand - strPSObjectValue = " & strPropertyName, 20)
     m_iError = 0
 
     On Error GoTo ErrorProcess
 
-    strPSObjectValue = (m_objCommandResult.Properties(strValue)).Value.ToString
+    strPSObjectValue = (m_objCommandResult.Properties(strPropertyName)).Value.ToString
 
     Exit Function
 
@@ -63,11 +63,11 @@ Sub ExecPSCommand(ByVal strCommand As String)
     Dim objRunSpace As System.Management.Automation.Runspaces.Runspace
     Dim objRIC As System.Management.Automation.RunspaceInvoke
     Dim objRSC As System.Management.Automation.Runspaces.RunspaceConfiguration
-    Dim exp As System.Management.Automation.Runspaces.PSSnapInException
+    Dim objWarning As System.Management.Automation.Runspaces.PSSnapInException
 
     objRSC = RunspaceConfiguration.Create()
     ' This loads the Exchange Management Shell PSSnapIn
-    objSnapIn = objRSC.AddPSSnapIn("Microsoft.Exchange.Management.PowerShell.Admin", exp)
+    objSnapIn = objRSC.AddPSSnapIn("Microsoft.Exchange.Management.PowerShell.Admin", objWarning)
 
     ' Creating and open a new Runspace bases on the RunspaceConfiguration.
     objRunSpace = RunspaceFactory.CreateRunspace(objRSC)
