@@ -464,7 +464,7 @@ ErrorHandler:
         Dim oFso As New Scripting.FileSystemObject
         Dim lPosStart As Integer
         Dim lPosEnd As Integer
-        Dim strDBPathLCase As String
+        Dim strDBFilePath As String
         Dim strDBPath As String
         Dim strDBPathPart As String
         Dim strCreateFolder As String
@@ -487,27 +487,27 @@ ErrorHandler:
         ' A blank value counts as none, as in Init.
         If Len(Trim(strDBPath)) = 0 Then strDBPath = strCreateFolder
 
-        strDBPathLCase = LCase$(strDBPath)
+        strDBFilePath = LCase$(strDBPath)
         ' The ".mdb" test is made on a lower-cased copy, so "C:\Data\Store.MDB" counts as a file
         ' path. The folder is then taken from the original text, up to but not including the last
         ' backslash, which gives "C:\Data".
-        lPosStart = InStr(strDBPathLCase, ".mdb")
+        lPosStart = InStr(strDBFilePath, ".mdb")
         If lPosStart > 0 Then
             'Contains Filename and Path
-            strDBPathLCase = strDBPath
-            lPosStart = InStrRev(strDBPathLCase, "\")
-            strPath = Left(strDBPathLCase, lPosStart - 1)
+            strDBFilePath = strDBPath
+            lPosStart = InStrRev(strDBFilePath, "\")
+            strPath = Left(strDBFilePath, lPosStart - 1)
         Else
             'Only Path
-            strDBPathLCase = strDBPath
+            strDBFilePath = strDBPath
             ' Adds a trailing backslash only when one is missing, then appends the default file
             ' name. "D:\Db" and "D:\Db\" both become "D:\Db\DBase.mdb".
-            If Mid(strDBPathLCase, Len(strDBPathLCase)) = "\" Then
-                strPath = strDBPathLCase
+            If Mid(strDBFilePath, Len(strDBFilePath)) = "\" Then
+                strPath = strDBFilePath
             Else
-                strPath = strDBPathLCase & "\"
+                strPath = strDBFilePath & "\"
             End If
-            strDBPathLCase = strPath & "DBase.mdb"
+            strDBFilePath = strPath & "DBase.mdb"
         End If
         goDebug.lPrint("CEnv - fncIsDatabaseOK - If Not oFso.FolderExists(strPath)", 20)
         If Not oFso.FolderExists(strPath) Then
@@ -522,7 +522,7 @@ ErrorHandler:
             While True
                 lPosStart = InStr(lPosEnd, strPath, "\", vbBinaryCompare)
                 If lPosStart > 0 Then
-                    strDBPathPart = Left(strDBPathLCase, lPosStart)
+                    strDBPathPart = Left(strDBFilePath, lPosStart)
                     On Error Resume Next
                     oFso.CreateFolder(strDBPathPart)
                     On Error GoTo 0
@@ -538,11 +538,11 @@ ErrorHandler:
         End If
 
         ' A missing file only makes the result False. No database file is created here.
-        If Not oFso.FileExists(strDBPathLCase) Then
+        If Not oFso.FileExists(strDBFilePath) Then
             goDebug.lPrint("CEnv - fncIsDatabaseOK - Not oFso.FileExists(strDBPath)", 20)
             bReturn = False
         Else
-            oFile = oFso.GetFile(strDBPathLCase)
+            oFile = oFso.GetFile(strDBFilePath)
 
             ' Bit 1 of the Scripting file attributes is the read-only flag. A read-only database
             ' fails the check, because the program needs to write to it. bReadOnly is set but not
